@@ -230,6 +230,20 @@ Public Class clsTCP
         m_mreSig.Reset()
     End Sub
 
+    ''' <summary>
+    ''' Listens on LocalPort on its own background thread, and returns once the listener has
+    ''' started or failed: False when the port cannot be bound.
+    ''' </summary>
+    Public Function Server_StartListen(ByVal LocalPort As Integer) As Boolean
+        m_mreSig.Reset()
+        m_thrServer = New Thread(AddressOf m_objServer.StartListen)
+        m_thrServer.IsBackground = True
+        m_thrServer.Start(LocalPort)
+        m_mreSig.WaitOne()
+        m_mreSig.Reset()
+        Return m_objServer.Listening
+    End Function
+
     Public Sub Server_DisconnectClient(ByVal RemoteEP As IPEndPoint)
 
         m_objServer.DisconnectClient(RemoteEP)
@@ -327,8 +341,9 @@ Public Class clsTCP
         End Sub
 
         Public Sub StopListen()
-            m_blListening = False
+            ' Clients first: the listening thread raises StopListen as soon as this flag is cleared.
             Me.DisconnectClientAll()
+            m_blListening = False
 
         End Sub
 
