@@ -567,12 +567,13 @@ Public Class clsTCP
         Public Sub DisconnectFromServer()
 
             If m_blConnecting Then
-                m_objConnectClient.Client.Shutdown(SocketShutdown.Send)
-
                 Dim ServerEP As IPEndPoint
                 Dim TimeStart As Date = Now()
 
+                ' Taken before the FIN, because a server that answers at once lets the receive
+                ' thread close the socket, and RemoteEndPoint cannot be read from a closed socket.
                 ServerEP = m_objConnectClient.Client.RemoteEndPoint
+                m_objConnectClient.Client.Shutdown(SocketShutdown.Send)
 
                 Do
 
