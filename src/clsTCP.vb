@@ -262,6 +262,20 @@ Public Class clsTCP
 
     End Function
 
+    ''' <summary>
+    ''' Connects on its own background thread, and returns once the connect has succeeded or
+    ''' failed: False when it is refused.
+    ''' </summary>
+    Public Function Client_Connect(ByVal RemoteEP As IPEndPoint) As Boolean
+        m_mreSig.Reset()
+        m_thrClient = New Thread(AddressOf m_objClient.Connect)
+        m_thrClient.IsBackground = True
+        m_thrClient.Start(RemoteEP)
+        m_mreSig.WaitOne()
+        m_mreSig.Reset()
+        Return m_objClient.Connecting
+    End Function
+
     Public Sub Client_Disconnect()
         m_objClient.DisconnectFromServer()
     End Sub
