@@ -56,8 +56,10 @@ Public Class clsTCP
 
     Private Sub m_fncRaiseDisconnectClient(ByVal RemoteEP As IPEndPoint)
         ' The entry is removed before the event is raised, so handlers already see the updated
-        ' AcceptedClients and IsConnectToClient.
-        m_objServer.AcceptedClients.Remove(RemoteEP)
+        ' AcceptedClients and IsConnectToClient. Locked, as the listening thread adds to it.
+        SyncLock m_objServer.AcceptedClients
+            m_objServer.AcceptedClients.Remove(RemoteEP)
+        End SyncLock
         RaiseEvent DisconnectClient(RemoteEP)
     End Sub
 
@@ -364,10 +366,13 @@ Public Class clsTCP
         Public Sub DisconnectClientAll()
             ' Keys are copied first because each disconnect removes its entry from the dictionary,
             ' and a Dictionary cannot be enumerated while it changes. With no clients this is an
-            ' empty array.
-            Dim Eps(m_dicAcceptedClients.Count - 1) As IPEndPoint
+            ' empty array. Locked, so no client is added or removed between the count and the copy.
+            Dim Eps() As IPEndPoint
 
-            m_dicAcceptedClients.Keys.CopyTo(Eps, 0)
+            SyncLock m_dicAcceptedClients
+                ReDim Eps(m_dicAcceptedClients.Count - 1)
+                m_dicAcceptedClients.Keys.CopyTo(Eps, 0)
+            End SyncLock
             Me.m_objOwner.m_blClosingListen = True
             For Each ep As IPEndPoint In Eps
                 Me.DisconnectClient(ep)
@@ -402,9 +407,11 @@ Public Class clsTCP
                         ' fail and end that thread.
                         If Now.Subtract(TimeStart).TotalMilliseconds > m_objOwner.CloseTimeOut Then
                             m_objOwner.m_fncRaiseNoFinResponseFromClient(ClientEP)
-                            If Not objClient Is Nothing Then
+                            ' Read once: the receive thread may clear Client at any moment.
+                            Dim objTcpClient As TcpClient = objClient.Client
+                            If Not objTcpClient Is Nothing Then
 
-                                objClient.Client.Close()
+                                objTcpClient.Close()
 
                             End If
                             Exit Do
@@ -493,7 +500,9 @@ Public Class clsTCP
                     ' The client is added before its thread starts, so the entry exists when that
                     ' thread removes it on disconnect.
                     objNewClient = New m_clsAcceptedClient(m_objListener.AcceptTcpClient, Owner)
-                    m_dicAcceptedClients.Add(objNewClient.Client.Client.RemoteEndPoint, objNewClient)
+                    SyncLock m_dicAcceptedClients
+                        m_dicAcceptedClients.Add(objNewClient.Client.Client.RemoteEndPoint, objNewClient)
+                    End SyncLock
                     objNewClient.Run()
                 End If
 
@@ -593,9 +602,11 @@ Public Class clsTCP
 
                     If Now.Subtract(TimeStart).TotalMilliseconds > m_objOwner.CloseTimeOut Then
                         m_objOwner.m_fncRaiseNoFinResponseFromServer(ServerEP)
-                        If Not m_objConnectClient Is Nothing Then
+                        ' Read once: the receive thread may clear m_objConnectClient at any moment.
+                        Dim objTcpClient As TcpClient = m_objConnectClient
+                        If Not objTcpClient Is Nothing Then
 
-                            m_objConnectClient.Close()
+                            objTcpClient.Close()
 
                         End If
                         Exit Do

@@ -33,6 +33,15 @@ Public Class ServerTests
         CloseOnFin(objPeer)
         Assert.True(m_objServer.AcceptedClients.ContainsKey(objPeer.Client.LocalEndPoint))
         Assert.True(m_objServer.IsConnectToClient)
+        ' Many clients leave at once while others come, so entries are added and removed on several
+        ' threads together.
+        Dim aryPeers As TcpClient() = Enumerable.Range(0, 1000).Select(Function(i) Connect()).ToArray
+        Parallel.ForEach(aryPeers, Sub(objShortPeer) objShortPeer.Close())
+        Parallel.For(0, 1000, Sub(i) Call New TcpClient("127.0.0.1", m_intPort).Close())
+        For i As Integer = 1 To 2000
+            m_objLog.Take("DisconnectClient")
+        Next
+        Assert.Equal(1, m_objServer.AcceptedClients.Count)
     End Sub
 
     <Fact>
