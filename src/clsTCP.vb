@@ -624,7 +624,7 @@ Public Class clsTCP
         ''' </summary>
         Public Sub Connect(ByVal RemoteEP As Object)
             Dim aryBuffer(255) As Byte
-            Dim LocalEP As IPEndPoint
+            Dim ServerEP As IPEndPoint
             Dim Ms As MemoryStream
             Dim blConnecting As Boolean
             Dim intReceivedCount As Integer
@@ -641,9 +641,7 @@ Public Class clsTCP
                 m_stNet = m_objConnectClient.GetStream
                 m_blConnecting = True
                 blConnecting = True
-                ' Despite its name, LocalEP holds the server's endpoint, and every server event
-                ' reports it.
-                LocalEP = m_objConnectClient.Client.RemoteEndPoint
+                ServerEP = m_objConnectClient.Client.RemoteEndPoint
 
             Catch ex As Exception
                 If Not m_objConnectClient Is Nothing Then
@@ -674,7 +672,7 @@ Public Class clsTCP
 
                     Catch ex As Exception
 
-                        m_objOwner.m_fncRaiseIrregularDisconnectByServer(LocalEP)
+                        m_objOwner.m_fncRaiseIrregularDisconnectByServer(ServerEP)
 
                     End Try
 
@@ -698,11 +696,11 @@ Public Class clsTCP
                 End If
 
                 If m_objOwner.m_blBinaryMode Then
-                    m_objOwner.m_fncRaiseMessageFromServer(Ms.ToArray, LocalEP)
+                    m_objOwner.m_fncRaiseMessageFromServer(Ms.ToArray, ServerEP)
                 Else
                     strByteToString = m_objOwner.m_encEncode.GetString(Ms.ToArray)
 
-                    m_objOwner.m_fncRaiseMessageFromServer(strByteToString, LocalEP)
+                    m_objOwner.m_fncRaiseMessageFromServer(strByteToString, ServerEP)
                 End If
                 Ms.Dispose()
             Loop
@@ -715,7 +713,7 @@ Public Class clsTCP
             m_blConnecting = False
             ' Clearing this ends the wait loop in DisconnectFromServer.
             m_objConnectClient = Nothing
-            m_objOwner.m_fncRaiseDisconnectFromServer(LocalEP)
+            m_objOwner.m_fncRaiseDisconnectFromServer(ServerEP)
 
         End Sub
 
