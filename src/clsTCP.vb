@@ -440,7 +440,7 @@ Public Class clsTCP
             If Me.AcceptedClients.ContainsKey(RemoteEP) And Not Message Is Nothing Then
                 Try
                     Dim aryByteMessage() As Byte
-                    Select Case CType(Message, Object).GetType
+                    Select Case Message.GetType
                         Case GetType(String)
                             aryByteMessage = m_objOwner.m_encEncode.GetBytes(CStr(Message))
                         Case GetType(Byte())
@@ -568,7 +568,7 @@ Public Class clsTCP
             If Not m_stNet Is Nothing And Not Message Is Nothing Then
                 Try
                     Dim aryByteMessage() As Byte
-                    Select Case CType(Message, Object).GetType
+                    Select Case Message.GetType
                         Case GetType(String)
                             aryByteMessage = m_objOwner.m_encEncode.GetBytes(CStr(Message))
                         Case GetType(Byte())
