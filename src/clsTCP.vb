@@ -3,7 +3,6 @@ Imports System.Net
 Imports System.Threading
 Imports System.Text
 Imports System.Net.NetworkInformation
-Imports System.IO.MemoryStream
 Imports System.IO
 Imports System.Text.RegularExpressions
 
